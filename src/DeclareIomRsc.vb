@@ -20,7 +20,9 @@ Module DeclareIomRsc
 	
 	Public Receive As String 
 	
-	Public Declare Function GetTickCount Lib "Kernel32" () As Integer 
+	Public Function GetTickCount() As Integer
+		GetTickCount = Environment.TickCount
+	End Function
 	Public Ztim(100) As Integer 
 	Public DTiom(7,1) As Short 
 	
@@ -58,7 +60,7 @@ Module DeclareIomRsc
 	Sub LineCurrent(ByRef CUR As Short)
 		Dim wk As String 
 		
-		wk = "BL" & Right("0" & Hex(Curt), 2) & Chr(13)
+		wk = "BL" & Right("0" & Hex(CUR), 2) & Chr(13)
 		FrIomRSC.MSComm1.Output = wk
 		
 	End Sub
@@ -74,7 +76,7 @@ Module DeclareIomRsc
 	Sub ContRelay(ByRef RY As Short)
 		Dim wk As String 
 		
-		wk = "BR" & Right("000" & Hex(Rydt), 4) & Chr(13)
+		wk = "BR" & Right("000" & Hex(RY), 4) & Chr(13)
 		FrIomRSC.MSComm1.Output = wk
 		
 	End Sub
@@ -98,7 +100,7 @@ Module DeclareIomRsc
 	Sub ContDirect(ByRef DI As Short)
 		Dim wk As String 
 		
-		wk = "AI" & Right("000" & Hex(AgDir), 4) & Chr(13)
+		wk = "AI" & Right("000" & Hex(DI), 4) & Chr(13)
 		FrIomRSC.MSComm1.Output = wk
 		
 	End Sub
