@@ -63,11 +63,13 @@ Public Module IomDevice
 						Answer = Answer & Right("0" & Hex(Latch(I)), 2)
 					Next
 				Case "GA"
-					If Cm = "GA" Then Return "GA:" & Right("000" & Hex(Counts(0)), 4) & vbCrLf
-					Answer = "GA:"
-					For I = 0 To 7
-						Answer = Answer & Right("0" & Hex(Counts(I)), 2)
-					Next
+					Answer = "GA:" & Right("000" & Hex(Counts(0)), 4)
+					If Cm <> "GA" Then
+						Answer = "GA:"
+						For I = 0 To 7
+							Answer = Answer & Right("0" & Hex(Counts(I)), 2)
+						Next
+					End If
 				Case "Z"
 					Answer = "Z:OK"
 			End Select
