@@ -282,7 +282,7 @@ Module DeclareIomRsc
 		Dim Rc As Short 
 		
 		'  Ｃ／Ｒが得られればＣ／Ｒの代わりに応答データのタイムアウトを定める
-        If tout Then cm = cm & Right("0" & Hex(tout), 2)
+        If tout Then cm = cm & Right("000" & Hex(tout), IIf(tout > &HFF, 4, 2))
 		
 		' 要求されたタイムアウトを10倍した値にスタンバイタイムを加える
 		tout = tout * 10 + 1000
