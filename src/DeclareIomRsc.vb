@@ -219,7 +219,6 @@ Module DeclareIomRsc
 	
 	Function GetAD(ByRef dbfl As Short) As Single
 		
-		Dim wk As Short 
 		Dim db As Single 
 		Dim rg As Single 
 		
@@ -341,7 +340,6 @@ Module DeclareIomRsc
 	Sub H8sciInit()
 		Static Nofail As Short 
 		
-		Dim I As Short 
 		Dim Rt As Short 
 		Dim wk As Short 
 		
